@@ -57,6 +57,7 @@ Partial Class Form1
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "Form1"
+        Me.ShowInTaskbar = False
         Me.Text = "Sincronizando"
         Me.ResumeLayout(False)
 
