@@ -19,15 +19,18 @@ su postgres -c "PGOPTIONS=-cclient_min_messages=warning psql -q -d dorronor" <sr
 # The two outside hosts point at this machine, where the stand-in serves them.
 grep -q ' kds.kitco.com' /etc/hosts || echo '127.0.0.1 kds.kitco.com www.google.com' >>/etc/hosts
 dotnet build stubs -v q -nologo >/dev/null
-out=stubs/bin/Debug/net48
-if [ ! -f $out/cert.pfx ]; then
+# One certificate a machine, outside the checkout: Mono trusts only the first one of a name.
+certs=/usr/local/share/quote-stub
+if [ ! -f $certs/cert.pfx ]; then
+  mkdir -p $certs
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=kds.kitco.com \
-    -addext subjectAltName=DNS:kds.kitco.com -keyout $out/key.pem -out $out/cert.pem 2>/dev/null
-  openssl pkcs12 -export -in $out/cert.pem -inkey $out/key.pem -out $out/cert.pfx -passout pass: \
+    -addext subjectAltName=DNS:kds.kitco.com -keyout $certs/key.pem -out $certs/cert.pem 2>/dev/null
+  openssl pkcs12 -export -in $certs/cert.pem -inkey $certs/key.pem -out $certs/cert.pfx -passout pass: \
     -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1
-  cert-sync --quiet $out/cert.pem
+  cert-sync --quiet $certs/cert.pem
 fi
+out=stubs/bin/Debug/net48
 pkill -f QuoteStub.exe && sleep 1 || true
-setsid nohup mono $out/QuoteStub.exe stubs/quotes.txt $out/cert.pfx >$out/stub.log 2>&1 </dev/null &
+setsid nohup mono $out/QuoteStub.exe stubs/quotes.txt $certs/cert.pfx >$out/stub.log 2>&1 </dev/null &
 for i in $(seq 50); do (: </dev/tcp/127.0.0.1/49234) 2>/dev/null && exit 0; sleep 0.2; done
 cat $out/stub.log; exit 1
