@@ -34,7 +34,9 @@ Public Class Form1
 
             ' The third comma-separated field of the quote response is taken as the USD price per
             ' troy ounce.
-            value = reader.ReadToEnd.Split(",")(2)
+            Using reader
+                value = reader.ReadToEnd.Split(",")(2)
+            End Using
             ' A non-positive price leaves the saved setting and AU at their last values, which are
             ' 0 before the first success.
             If value <= 0 Then Exit Sub
@@ -42,7 +44,10 @@ Public Class Form1
             response = request.GetResponse.GetResponseStream
             reader = New StreamReader(response)
             ' The rate is the text after the third double quote, up to the first space.
-            Dim cambio As String = reader.ReadToEnd.Split(Chr(34))(3).Split(" ")(0)
+            Dim cambio As String
+            Using reader
+                cambio = reader.ReadToEnd.Split(Chr(34))(3).Split(" ")(0)
+            End Using
             If cambio <= 0 Then Exit Sub
 
             ' Converts USD per troy ounce to pesos per gram, e.g. 2000 × 17 / 31.1034768 ≈
@@ -73,14 +78,18 @@ Public Class Form1
             request = WebRequest.Create("https://kds.kitco.com:49234/iphoneFeed/getQuote?symbol=AG&apikey=YOUR_KITCO_API_KEY")
             response = request.GetResponse.GetResponseStream
             reader = New StreamReader(response)
-            value = reader.ReadToEnd.Split(",")(2)
+            Using reader
+                value = reader.ReadToEnd.Split(",")(2)
+            End Using
             If value <= 0 Then Exit Sub
             request = WebRequest.Create("http://www.google.com/ig/calculator?hl=en&q=1USD=?MXN")
             response = request.GetResponse.GetResponseStream
             reader = New StreamReader(response)
 
             Dim cambio As String
-            cambio = reader.ReadToEnd().Split(Chr(34))(3).Split(" ")(0)
+            Using reader
+                cambio = reader.ReadToEnd().Split(Chr(34))(3).Split(" ")(0)
+            End Using
             If cambio <= 0 Then Exit Sub
             value = value * cambio / 31.1034768
             Dim Porciento As Double
@@ -154,27 +163,31 @@ Public Class Form1
         Dim sugerido As Double = Val(GetSetting("prendario", "keys", "sugerido", ""))
         Dim maximo As Double = Val(GetSetting("prendario", "keys", "maximo", ""))
         Using cn As New NpgsqlConnection(str.ConnectionString)
-            ' Deleting before inserting keeps one ORO and one PLATA row per branch per day,
-            ' however many ticks run.
-            Using cm As New NpgsqlCommand("delete from prendario_precios where sucursal = @suc and fecha = current_date", cn)
-                cm.Parameters.AddWithValue("@suc", sucursal)
-                cn.Open()
-                cm.ExecuteNonQuery()
-                cn.Close()
-            End Using
+            ' AU and AG are 0 until their first fetch succeeds: today's price rows are then left as
+            ' they are rather than replaced with zero prices.
+            If AU > 0 AndAlso AG > 0 Then
+                ' Deleting before inserting keeps one ORO and one PLATA row per branch per day,
+                ' however many ticks run.
+                Using cm As New NpgsqlCommand("delete from prendario_precios where sucursal = @suc and fecha = current_date", cn)
+                    cm.Parameters.AddWithValue("@suc", sucursal)
+                    cn.Open()
+                    cm.ExecuteNonQuery()
+                    cn.Close()
+                End Using
 
-            Using cm As New NpgsqlCommand("insert into prendario_precios (sucursal,fecha,tipo,sugerido,maximo) values(@suc,current_date, 'ORO', @oro_sug,@oro_max),(@suc,current_date,'PLATA',@plata_sug,@plata_max)", cn)
-                cm.Parameters.Clear()
-                cm.Parameters.AddWithValue("@suc", sucursal)
-                ' For example, AU 874.50 × sugerido 0.7 = 612.15.
-                cm.Parameters.AddWithValue("@oro_sug", AU * sugerido)
-                cm.Parameters.AddWithValue("@oro_max", AU * maximo)
-                cm.Parameters.AddWithValue("@plata_sug", AG * sugerido)
-                cm.Parameters.AddWithValue("@plata_max", AG * maximo)
-                cn.Open()
-                cm.ExecuteNonQuery()
-                cn.Close()
-            End Using
+                Using cm As New NpgsqlCommand("insert into prendario_precios (sucursal,fecha,tipo,sugerido,maximo) values(@suc,current_date, 'ORO', @oro_sug,@oro_max),(@suc,current_date,'PLATA',@plata_sug,@plata_max)", cn)
+                    cm.Parameters.Clear()
+                    cm.Parameters.AddWithValue("@suc", sucursal)
+                    ' For example, AU 874.50 × sugerido 0.7 = 612.15.
+                    cm.Parameters.AddWithValue("@oro_sug", AU * sugerido)
+                    cm.Parameters.AddWithValue("@oro_max", AU * maximo)
+                    cm.Parameters.AddWithValue("@plata_sug", AG * sugerido)
+                    cm.Parameters.AddWithValue("@plata_max", AG * maximo)
+                    cn.Open()
+                    cm.ExecuteNonQuery()
+                    cn.Close()
+                End Using
+            End If
 
             Using cm As New NpgsqlCommand("delete from tmp_caja where usuario =@user", cn)
 

@@ -32,7 +32,7 @@ Module QuoteStub
         Loop
     End Sub
 
-    ' Answers each request of a connection in turn, since the program keeps its connections open.
+    ' Answers each request of a connection in turn, since the program reuses its connections.
     Sub Talk(client As TcpClient, cert As X509Certificate2)
         Try
             Using client
@@ -51,12 +51,9 @@ Module QuoteStub
                     Dim body As String = Answer(request.Split(" "c)(1))
                     Dim status As String = If(body Is Nothing, "404 Not Found", "200 OK")
                     If body Is Nothing Then body = "unknown: " & request
-                    ' One chunk: Mono keeps a plain HTTP connection busy after a Content-Length body
-                    ' that is read but not closed, and the program never closes its responses.
                     Dim bytes() As Byte = Text.Encoding.UTF8.GetBytes(
                         "HTTP/1.1 " & status & vbCrLf & "Content-Type: text/plain" & vbCrLf &
-                        "Transfer-Encoding: chunked" & vbCrLf & vbCrLf &
-                        Text.Encoding.UTF8.GetByteCount(body).ToString("x") & vbCrLf & body & vbCrLf & "0" & vbCrLf & vbCrLf)
+                        "Content-Length: " & Text.Encoding.UTF8.GetByteCount(body) & vbCrLf & vbCrLf & body)
                     stream.Write(bytes, 0, bytes.Length)
                     stream.Flush()
                 Loop

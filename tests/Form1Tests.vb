@@ -7,6 +7,7 @@ Public Class Form1Tests
     Shared ReadOnly Quotes As String = Path.Combine(Repo, "stubs", "quotes.txt")
     Shared ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "prendario-tests")
     Shared ReadOnly User As String = Environment.UserName.ToUpper
+    Shared ReadOnly Caja As String = Path.Combine(Home, Environment.UserName, "caja.s3db")
     ' Pesos per gram at gold 2000 and silver 25 USD per troy ounce, 17 MXN per USD, 80 % and 70 %.
     Const AU As Double = 2000 * 17 / 31.1034768 * 0.8
     Const AG As Double = 25 * 17 / 31.1034768 * 0.7
@@ -21,6 +22,10 @@ Public Class Form1Tests
         SaveSetting("prendario", "keys", "sucursal", "PRUEBA")
         SaveSetting("prendario", "keys", "sugerido", "0.7")
         SaveSetting("prendario", "keys", "maximo", "0.9")
+        ' An empty local cash table.
+        Directory.CreateDirectory(Path.GetDirectoryName(Caja))
+        File.Delete(Caja)
+        Local(Caja, File.ReadAllText(Path.Combine(Repo, "src", "sql", "caja.sql")))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -57,26 +62,25 @@ Public Class Form1Tests
 
     <Fact>
     Sub UnsetPercentageKeepsGoldAndStillStoresSilver()
+        ' A first cycle uploads today's prices; in the second, gold's price is unknown.
+        Started().Dispose()
         SaveSetting("Prendario", "keys", "porcentajeAU", "")
         SaveSetting("Prendario", "keys", "AU", "1.00")
         SaveSetting("Prendario", "keys", "AG", "1.00")
         Using f As Form1 = Started()
             Assert.Contains("Double", f.ListBox1.Items(0))
             Assert.StartsWith("AG OK", f.ListBox1.Items(1))
+            Assert.StartsWith("CAJA OK", f.ListBox1.Items(2))
         End Using
         Assert.Equal("1.00", GetSetting("Prendario", "keys", "AU"))
         Assert.Equal("9.56", GetSetting("Prendario", "keys", "AG"))
+        Assert.Equal(AU * 0.7, CDbl(Server("select sugerido from prendario_precios where sucursal = @p0 and fecha = current_date and tipo = 'ORO'", "PRUEBA").Rows(0)(0)), 6)
     End Sub
 
     <Fact>
     Sub CycleUploadsTodaysPricesAndMirrorsLocalRows()
-        Dim folder As String = Path.Combine(Home, Environment.UserName)
-        Directory.CreateDirectory(folder)
-        Dim caja As String = Path.Combine(folder, "caja.s3db")
-        File.Delete(caja)
-        Local(caja, File.ReadAllText(Path.Combine(Repo, "src", "sql", "caja.sql")))
         For Each contrato As String In {"C1", "C2"}
-            Local(caja, "insert into tmp_dinero (operacion, capital, usuario, fecha, hora, contrato) values (@p0, @p1, @p2, @p3, @p4, @p5)",
+            Local(Caja, "insert into tmp_dinero (operacion, capital, usuario, fecha, hora, contrato) values (@p0, @p1, @p2, @p3, @p4, @p5)",
                   "PAGO", 150.25D, User, Today, "10:30", contrato)
         Next
         Using f As Form1 = Started()
@@ -89,7 +93,7 @@ Public Class Form1Tests
             Assert.Equal(AG * 0.9, CDbl(prices.Rows(1)("maximo")), 6)
             Assert.Equal({"C1", "C2"}, Contratos())
 
-            Local(caja, "delete from tmp_dinero where contrato = @p0", "C1")
+            Local(Caja, "delete from tmp_dinero where contrato = @p0", "C1")
             f.Timer1.Interval = 100
             Dim deadline As Date = Now.AddSeconds(30)
             Do While f.ListBox1.Items.Count < 6 AndAlso Now < deadline
