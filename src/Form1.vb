@@ -144,12 +144,12 @@ Public Class Form1
         str.Password = "YOUR_DB_PASSWORD"
 
 
-        Dim strLetras As String = (GetSetting("Prendario", "keys", "home", ""))
-        strLetras = My.Computer.FileSystem.CombinePath(strLetras, System.Environment.UserName)
-        strLetras = My.Computer.FileSystem.CombinePath(strLetras, "caja.s3db")
-        strLetras = "Data Source=" & strLetras & ";"
+        Dim strCaja As String = GetSetting("Prendario", "keys", "home", "")
+        strCaja = My.Computer.FileSystem.CombinePath(strCaja, System.Environment.UserName)
+        strCaja = My.Computer.FileSystem.CombinePath(strCaja, "caja.s3db")
+        strCaja = "Data Source=" & strCaja & ";"
         Dim tabla As New DataTable
-        Using cn As New SQLite.SQLiteConnection(strLetras)
+        Using cn As New SQLite.SQLiteConnection(strCaja)
             ' Column names must match the ones read in the upload loop, or r.Item throws.
             Using da As New SQLite.SQLiteDataAdapter("select * from tmp_dinero", cn)
                 cn.Open()
